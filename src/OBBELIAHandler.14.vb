@@ -1,0 +1,35 @@
+Imports EarthSoft.EDP
+Imports Infragistics.Win
+Imports log4net
+
+Partial Public Class OBBELIAHandler
+    Inherits EarthSoft.EDP.EddCustomHandler
+
+#Region "Tab"
+    ''' <summary>
+    ''' Arguments are late-bound, so e must expose Cell and edp AfterCellUpdate at run time. Edits
+    ''' to other columns do nothing.
+    ''' </summary>
+    Private Sub WellConstruction_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
+        'Call the grid EventHandler functions.
+        Dim ck As Object = e.Cell.Column.Key.ToLower
+
+        ' Any one of the three depth cells re-runs update logic on all three, keeping their checks
+        ' consistent.
+        If ck = "start_depth" OrElse ck = "end_depth" OrElse ck = "depth_unit" Then
+            edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("start_depth"))
+            edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("end_depth"))
+            edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("depth_unit"))
+
+        ElseIf ck = "inner_diameter" OrElse ck = "outer_diameter" OrElse ck = "diameter_unit" Then
+            edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("inner_diameter"))
+            edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("outer_diameter"))
+            edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("diameter_unit"))
+            Exit Sub
+        End If
+
+    End Sub
+
+#End Region
+
+End Class
