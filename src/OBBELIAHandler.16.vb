@@ -9,6 +9,18 @@ Partial Public Class OBBELIAHandler
 
 #Region " Class Level Declarations "
 
+    ''' <summary>
+    ''' The fields that identify a test in dt_test.
+    ''' </summary>
+    Private Structure TestAlternateKey
+        Dim sample_id As Integer
+        Dim analytic_method As String
+        Dim fraction As String
+        Dim test_type As String
+        Dim column_number As String
+        Dim analysis_date As Date
+    End Structure
+
 #End Region
 
 #Region " Conditional Population Determiner Subs "

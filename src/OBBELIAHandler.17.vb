@@ -10,32 +10,6 @@ Imports Newtonsoft.Json
 Partial Public Class OBBELIAHandler
     Inherits EddCustomHandler
 
-    Private Class ActionLevel
-        Public Sub New(ByVal code As String)
-            m_code = code
-        End Sub
-        Public Sub New(ByVal code As String, ByVal location As String)
-            m_code = code
-            m_location = location
-        End Sub
-        Private m_code As String
-        Private m_location As String
-
-        Public ReadOnly Property Code As String
-            Get
-                Return m_code
-            End Get
-        End Property
-
-        Public Property Location As String
-            Get
-                Return m_location
-            End Get
-            Set(ByVal value As String)
-                m_location = value
-            End Set
-        End Property
-    End Class
 #Region "Open Functionality and Support"
 
 #Region "Matrix Class for Field Readings"

@@ -125,13 +125,13 @@ Partial Public Class OBBELIAHandler
                 If Not locationCode = String.Empty Then
                     For Each item As ActionLevel In actionLevelsList
                         If item.Location.ToUpper = locationCode.ToUpper Then
-                            temp = item.Code
+                            temp = item.Name
                             Exit For
                         End If
                     Next
                 End If
             Else
-                temp = actionLevelsList(0).Code
+                temp = actionLevelsList(0).Name
             End If
 
             If temp = String.Empty Then

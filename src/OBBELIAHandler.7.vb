@@ -57,4 +57,24 @@ Partial Public Class OBBELIAHandler
         End Select
 
     End Sub
+    Private Sub LabSample_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
+        Dim s As Object
+        s = e.Cell.Column.Key.ToLower
+        Select Case s
+            Case "sample_type_code"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("parent_sample_code"))
+            Case "sample_date"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sys_sample_code"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sample_time"))
+            Case "sample_time"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sample_date"))
+            Case "sample_source"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sys_sample_code"))
+            Case "start_depth", "end_depth", "depth_unit"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("start_depth"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("end_depth"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("depth_unit"))
+        End Select
+
+    End Sub
 End Class
