@@ -1,0 +1,51 @@
+' The host's part and no more: builds the OBBELIA format, creates and attaches the handler, calls
+' AddDataHandlers, opens the EDD and prints each row's errors and warnings with the handler's messages.
+Imports System.Data
+Imports System.IO
+Imports EarthSoft.EDP
+
+Module Program
+
+    Function Main(args() As String) As Integer
+        If args.Length = 0 Then
+            Console.WriteLine("usage: Example.exe EDD-FILE [--reference VALUES.xml] [--section NAME]")
+            Return 2
+        End If
+        Dim options As New Dictionary(Of String, String)
+        For i As Integer = 1 To args.Length - 2 Step 2
+            options(args(i)) = args(i + 1)
+        Next
+
+        Dim efd As New EddFormatDefinition(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OBBELIA.xsd"))
+        If options.ContainsKey("--reference") Then efd.package.LoadReferenceValues(options("--reference"))
+        Dim handler As New OBBELIA.OBBELIAHandler
+        efd.Attach(handler)
+        handler.AddDataHandlers(efd)
+
+        Dim section As String = If(options.ContainsKey("--section"), options("--section"), Path.GetFileNameWithoutExtension(args(0)))
+        If Not handler.Open(args(0), efd, section) Then
+            Console.WriteLine("The EDD could not be opened.")
+            Return 1
+        End If
+
+        For Each table As DataTable In efd.Tables
+            For Each row As DataRow In table.Rows
+                If efd.IsCommentRow(row) Then Continue For
+                Report(handler, table, row, Nothing, row.RowError)
+                For Each column As DataColumn In row.GetColumnsInError
+                    Report(handler, table, row, column, row.GetColumnError(column))
+                Next
+            Next
+        Next
+        Return 0
+    End Function
+
+    Private Sub Report(handler As OBBELIA.OBBELIAHandler, table As DataTable, row As DataRow, column As DataColumn, codes As String)
+        For Each code As EddErrors In EddError.Codes(codes)
+            Dim kind As String = If(handler.Err.GetStatus(code) = EddError.ErrorStatus.ErrIgnored, "warning", "error")
+            Console.WriteLine("{0} row {1} {2}: {3} {4} - {5}", table.TableName, table.Rows.IndexOf(row) + 1,
+                If(column Is Nothing, "(row)", column.ColumnName), CInt(code), kind, handler.ErrorMessage(code, row, column))
+        Next
+    End Sub
+
+End Module
