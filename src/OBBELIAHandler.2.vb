@@ -63,6 +63,7 @@ Partial Public Class OBBELIAHandler
             Case "sys_loc_code"
                 Me.ERR04(e)
                 Me.ERR19(e)
+                Me.ERR18(e)
             Case "sent_to_lab_date", "sample_receipt_date"
                 Me.ERR31_CheckColumn(e)
             Case "start_depth", "end_depth"

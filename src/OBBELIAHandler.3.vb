@@ -211,7 +211,7 @@ Partial Public Class OBBELIAHandler
             Case "analysis_date"
                 ' Only analysis_date is checked against the sample relation here. prep_date and
                 ' leachate_date are not, unlike in the QC handler.
-                ERR08_09_10(e, "analysis_date", SampleTestRelation)
+                ERR08_09_10(e, "analysis_date", Smp_TrsVal)
                 ERR31_DateTime(e, GetAnalysisDate(e.Row))
                 ERR24(e, "prep_date") ' 2.0 added
                 ERR24(e, "leachate_date") ' 2.0 added

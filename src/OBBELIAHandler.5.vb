@@ -479,7 +479,7 @@ Partial Public Class OBBELIAHandler
 
         Dim criteria As String = String.Format(TEST_CRITERIA, row.ItemArray)
 
-        If criteria.IndexOf("#") >= 0 OrElse IsCommentRow(row) OrElse TestBatch.Rows.Count = 0 Then
+        If criteria.IndexOf("##") >= 0 OrElse IsCommentRow(row) OrElse TestBatch.Rows.Count = 0 Then
             RemoveError(row, EddErrors.ERR17)
         ElseIf TestBatch.Select(criteria).Length > 0 Then
             RemoveError(row, EddErrors.ERR17)
