@@ -463,7 +463,7 @@ Partial Public Class OBBELIAHandler
         If e.Row.RowState = DataRowState.Detached Then Exit Sub
 
         Dim hasValue As Boolean = False
-        Dim lastValueColumn As String = ""
+        Dim lastValueColumn As String = valueColumns(0)
 
 
         ' All ERR66 flags from earlier edits are cleared first. Only the current combination is

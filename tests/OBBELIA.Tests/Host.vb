@@ -46,6 +46,21 @@ Friend Class Host
         Return Line(Efd.Tables(section), pairs)
     End Function
 
+    ''' <summary>A user's edit: values set in the row, then the row committed.</summary>
+    Public Shared Sub Edit(row As DataRow, ParamArray pairs() As String)
+        row.BeginEdit()
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            row(pairs(i)) = If(pairs(i + 1) Is Nothing, CObj(DBNull.Value), pairs(i + 1))
+        Next
+        row.EndEdit()
+    End Sub
+
+    ''' <summary>Opens one row of a section and returns it.</summary>
+    Public Function Row(section As String, ParamArray pairs() As String) As DataRow
+        Dim table = Open(section, Line(section, pairs))
+        Return table.Rows(table.Rows.Count - 1)
+    End Function
+
     Public Shared Function Codes(row As DataRow, Optional column As String = Nothing) As EddErrors()
         Return EddError.Codes(If(column Is Nothing, row.RowError, row.GetColumnError(column)))
     End Function
