@@ -8,19 +8,31 @@ Module Program
 
     Function Main(args() As String) As Integer
         If args.Length = 0 Then
-            Console.WriteLine("usage: Example.exe EDD-FILE [--reference VALUES.xml] [--section NAME]")
+            Console.WriteLine("usage: Example.exe EDD-FILE [--reference VALUES.xml] [--section NAME] [--connection STRING --facility ID] [--presample TASK field|lab]")
             Return 2
         End If
         Dim options As New Dictionary(Of String, String)
         For i As Integer = 1 To args.Length - 2 Step 2
             options(args(i)) = args(i + 1)
+            If args(i) = "--presample" AndAlso i + 2 < args.Length Then options("--for") = args(i + 2) : i += 1
         Next
 
         Dim efd As New EddFormatDefinition(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OBBELIA.xsd"))
         If options.ContainsKey("--reference") Then efd.package.LoadReferenceValues(options("--reference"))
+        If options.ContainsKey("--connection") Then
+            efd.package.Connection = New EarthSoft.Common.Data.SqlConnection(options("--connection"), CInt(options("--facility")))
+        End If
         Dim handler As New OBBELIA.OBBELIAHandler
         efd.Attach(handler)
         handler.AddDataHandlers(efd)
+
+        If options.ContainsKey("--presample") Then
+            ' The pre-sampling EDD is written as XML, which Open reads back, under the name the handler gives.
+            Dim file As String = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(args(0))), handler.PopulatePreSamplingEdd(efd, efd.package, options("--presample"), options("--for")) & ".xml")
+            efd.WriteXml(file)
+            Console.WriteLine("Pre-sampling EDD written to {0}", file)
+            Return 0
+        End If
 
         Dim section As String = If(options.ContainsKey("--section"), options("--section"), Path.GetFileNameWithoutExtension(args(0)))
         If Not handler.Open(args(0), efd, section) Then

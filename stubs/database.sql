@@ -32,7 +32,7 @@ create table dt_lithology (facility_id int not null, sys_loc_code varchar(20) no
 create table rt_remap (remap_code varchar(20), remark varchar(255));
 create table st_config (config_section varchar(100), config_key varchar(100), object_type varchar(40),
   object_value varchar(100), string_value varchar(255));
-create table rt_sample_type (sample_type_code varchar(10) primary key, sample_class varchar(10));
+create table rt_sample_type (sample_type_code varchar(10) primary key, sample_type_class varchar(10));
 create table dt_action_level_parameter (action_level_code varchar(40), param_code varchar(15), analytic_method varchar(35),
   fraction varchar(10), matrix varchar(10), unit varchar(15), warning_level double precision, warning_level_min double precision);
 create table rt_unit_conversion_factor (reported_unit varchar(15), target_unit varchar(15), conversion_factor double precision);

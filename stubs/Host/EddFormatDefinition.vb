@@ -246,7 +246,22 @@ Namespace EDP
     Public Class EddPackage
         Inherits DataSet
 
+        Private _connection As Common.Data.Connection
+
+        ''' <summary>The database connection; Nothing when offline. Setting one fills the reference tables from it.</summary>
         Public Property Connection As Common.Data.Connection
+            Get
+                Return _connection
+            End Get
+            Set(value As Common.Data.Connection)
+                _connection = value
+                If value Is Nothing Then Return
+                For Each name As String In {"rt_remap", "st_config", "rt_sample_type", "dt_action_level_parameter", "rt_unit_conversion_factor", "rt_qualifier", "rt_file_type"}
+                    If Tables.Contains(name) Then Tables(name).Clear()
+                    value.Fill(Me, name, New Common.Data.SafeSqlString("select * from " & name))
+                Next
+            End Set
+        End Property
 
         Public Sub LoadReferenceValues(file As String)
             ReadXml(file, XmlReadMode.InferSchema)
