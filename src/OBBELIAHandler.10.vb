@@ -22,7 +22,7 @@ Partial Public Class OBBELIAHandler
             ' Column keys are lowercased before matching, so case labels must stay lowercase;
             ' edits to any other column fall through and refresh nothing.
             Case "result_error_delta"
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Items("qc_original_conc"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("qc_original_conc"))
         End Select
 
     End Sub
@@ -34,7 +34,7 @@ Partial Public Class OBBELIAHandler
         'Runs whenever a cell is updated.
         Select Case e.Cell.Column.Key.ToLower
             Case "result_error_delta"
-                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Items("qc_original_conc"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("qc_original_conc"))
         End Select
 
     End Sub

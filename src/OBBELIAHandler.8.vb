@@ -60,7 +60,8 @@ Partial Public Class OBBELIAHandler
         ElseIf (col = "prep_date") Then
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("analysis_date"))
 
-        ElseIf (col = "method_detection_limit" OrElse col = "quantitation_limit" OrElse col = edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detection_limit_unit"))) Then
+        ElseIf (col = "method_detection_limit" OrElse col = "quantitation_limit") Then
+            edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detection_limit_unit"))
 
         ElseIf (col = "detection_limit_unit") Then
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reporting_detection_limit"))

@@ -67,12 +67,12 @@ Public Class DatabaseTests
     <Fact>
     Public Sub PopulatePreSamplingEdd_FieldAndLab()
         Dim code As String = Nothing
-        Dim id = NewFacility(code)
-        Scalar("insert into dt_location (facility_id, sys_loc_code) values (@p0, 'MW-01')", id)
-        Scalar("insert into dt_well (facility_id, sys_loc_code, top_casing_elev) values (@p0, 'MW-01', '101.5')", id)
+        Dim id = NewFacility(code), location As String = "MW-" & code
+        Scalar("insert into dt_location (facility_id, sys_loc_code) values (@p0, @p1)", id, location)
+        Scalar("insert into dt_well (facility_id, sys_loc_code, top_casing_elev) values (@p0, @p1, '101.5')", id, location)
         Scalar("insert into dt_task (facility_id, task_code) values (@p0, 'T1')", id)
-        Scalar("insert into dt_lithology (facility_id, sys_loc_code, start_depth) values (@p0, 'MW-01', '0')", id)
-        Dim sampleId = Scalar("insert into dt_planned_sample (facility_id, task_code, sys_sample_code, sample_type_code, sample_date, sys_loc_code) values (@p0, 'T1', 'MW-01-P', 'N', '2024-01-05 10:00', 'MW-01') returning sample_id", id)
+        Scalar("insert into dt_lithology (facility_id, sys_loc_code, start_depth) values (@p0, @p1, '0')", id, location)
+        Dim sampleId = Scalar("insert into dt_planned_sample (facility_id, task_code, sys_sample_code, sample_type_code, sample_date, sys_loc_code) values (@p0, 'T1', 'MW-01-P', 'N', '2024-01-05 10:00', @p1) returning sample_id", id, location)
         Dim group As String = "G" & code, method As Integer = CInt(Scalar("select coalesce(max(contract_method_id), 0) + 1 from dt_sample_plan_contract_method"))
         Scalar("insert into dt_sample_plan_contract_method (contract_method_id, analytic_method, contractor_code) values (@p0, 'SW8260', 'LAB1')", method)
         Scalar("insert into rt_mth_anl_group (method_analyte_group_code, group_type) values (@p0, 'FIELD'), (@p0 || 'L', 'LAB')", group)
