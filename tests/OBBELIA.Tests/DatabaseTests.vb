@@ -105,4 +105,23 @@ Public Class DatabaseTests
         Scalar("delete from st_config where config_key = 'OBBELIA'")
     End Sub
 
+    <Fact>
+    Public Sub GetLiquidLimit_WritesTheCurrentSampleId()
+        Dim code As String = Nothing
+        Dim id = NewFacility(code)
+        Dim sampleId = CInt(Scalar("insert into dt_sample (facility_id, sys_sample_code) values (@p0, 'G-1') returning sample_id", id))
+        Dim host As New Host(connection:=Connect(id))
+        Dim geo = host.Row("GeoSample_v1", "geo_sample_code", "G-1", "liquid_limit", "41")
+        Dim target As New DataTable("dt_atterberg")
+        target.Columns.Add("sample_id", GetType(Integer))
+        Dim row = target.NewRow
+        Assert.Equal("41", host.Handler.GetLiquidLimit(geo, row))
+        Assert.Equal(sampleId, row("sample_id"))
+        Dim byCode As New DataTable("dt_atterberg")
+        byCode.Columns.Add("sys_sample_code")
+        row = byCode.NewRow
+        host.Handler.GetLiquidLimit(geo, row)
+        Assert.Equal("G-1", row("sys_sample_code"))
+    End Sub
+
 End Class
