@@ -492,6 +492,7 @@ Partial Public Class SignSubmit
 
 
                 request = WebRequest.Create(response.Headers("Location"))
+                response.Close()
                 request.Method = "PATCH"
                 CType(request, HttpWebRequest).Headers("Authorization") = authString
                 request.ContentType = "application/vnd.equis+json"

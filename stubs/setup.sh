@@ -9,3 +9,19 @@ su postgres -c "psql -qtc \"select 1 from pg_roles where rolname='obbelia'\"" | 
 su postgres -c "psql -qtc \"select 1 from pg_database where datname='obbelia'\"" | grep -q 1 ||
   su postgres -c "createdb -O obbelia obbelia"
 PGPASSWORD=obbelia psql -q -h localhost -U obbelia -d obbelia -f "$here/database.sql" >/dev/null
+
+# The submission site stand-in's certificate: CN and subjectAltName localhost, put where Mono's
+# HttpListener looks for the port's certificate, and trusted by Mono's clients.
+port=${OBBELIA_SITE_PORT:-8443}
+certs="$HOME/.config/.mono/httplistener"
+mkdir -p "$certs"
+if [ ! -f "$certs/$port.cer" ]; then
+  tmp=$(mktemp -d)
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=localhost -addext subjectAltName=DNS:localhost \
+    -keyout "$tmp/key.pem" -out "$tmp/cert.pem" 2>/dev/null
+  openssl x509 -in "$tmp/cert.pem" -outform DER -out "$certs/$port.cer"
+  openssl rsa -in "$tmp/key.pem" -outform PVK -pvk-none -out "$certs/$port.pvk" 2>/dev/null
+  cp "$tmp/cert.pem" "$certs/$port.pem"
+  rm -rf "$tmp"
+fi
+cert-sync --user "$certs/$port.pem" >/dev/null
