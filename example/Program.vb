@@ -8,7 +8,7 @@ Module Program
 
     Function Main(args() As String) As Integer
         If args.Length = 0 Then
-            Console.WriteLine("usage: Example.exe EDD-FILE [--reference VALUES.xml] [--section NAME] [--connection STRING --facility ID] [--presample TASK field|lab]")
+            Console.WriteLine("usage: Example.exe EDD-FILE [--reference VALUES.xml] [--section NAME] [--connection STRING --facility ID] [--presample TASK field|lab] [--sign yes]")
             Return 2
         End If
         Dim options As New Dictionary(Of String, String)
@@ -38,6 +38,11 @@ Module Program
         If Not handler.Open(args(0), efd, section) Then
             Console.WriteLine("The EDD could not be opened.")
             Return 1
+        End If
+
+        If options.ContainsKey("--sign") Then
+            System.Windows.Forms.Application.Run(New OBBELIA.SignSubmit(efd))
+            Return 0
         End If
 
         For Each table As DataTable In efd.Tables
