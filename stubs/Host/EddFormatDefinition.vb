@@ -17,8 +17,7 @@ Namespace EDP
         Public Property Schema As XmlSchema
         Public Property Name As String
         Public Property CommentIndicator As String = "#"
-        Public Property Handler As EddCustomHandler
-        Private _package As EddPackage
+        Public Property package As EddPackage
 
         Public Sub New(xsdFile As String)
             Dim schemas As New XmlSchemaSet
@@ -47,18 +46,8 @@ Namespace EDP
             package = New EddPackage
         End Sub
 
-        Public Property package As EddPackage
-            Get
-                Return _package
-            End Get
-            Set(value As EddPackage)
-                _package = value
-            End Set
-        End Property
-
         ''' <summary>Attaches the format's handler, as the host does: the handler gets the error object.</summary>
         Public Sub Attach(handler As EddCustomHandler)
-            Me.Handler = handler
             handler.Err = New EddError
         End Sub
 
