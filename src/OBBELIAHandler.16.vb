@@ -214,7 +214,7 @@ Partial Public Class OBBELIAHandler
                OrElse
                Not (eddRow("activity") Is DBNull.Value)
     End Function
-    Public Function GetLiquidLimit(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
+    Public Function GetLiquidLimit(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Object
         ' sample_id wins when both columns exist. It is set to the connection's current sample id,
         ' not to anything in eddRow.
         If targetRow.Table.Columns.Contains("sample_id") Then
@@ -407,13 +407,17 @@ Partial Public Class OBBELIAHandler
 
     Public Function Populate_lnapl_analyte_detail(eddRow As DataRow, targetRow As DataRow) As String
         ' Values are positional and must follow rt_analyte_detail's column order. A row is added
-        ' on every call, even for a cas_rn already present.
-        targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        ' only for a cas_rn not already present.
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select(String.Format("cas_rn = '{0}'", eddRow("lnapl_cas_rn").ToString.Replace("'", "''"))).Length = 0 Then
+            targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        End If
         Return eddRow("lnapl_cas_rn")
 
     End Function
     Public Function Populate_dnapl_analyte_detail(eddRow As DataRow, targetRow As DataRow) As String
-        targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select(String.Format("cas_rn = '{0}'", eddRow("dnapl_cas_rn").ToString.Replace("'", "''"))).Length = 0 Then
+            targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        End If
         Return eddRow("dnapl_cas_rn")
 
     End Function

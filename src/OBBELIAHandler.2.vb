@@ -188,8 +188,8 @@ Partial Public Class OBBELIAHandler
     Private Sub TestResults_RowChanged(ByVal sender As Object, ByVal e As System.Data.DataRowChangeEventArgs)
         Me.ERR28(e.Row)
         Me.ERR14(e)
-        ' Runs on every row change, so the stored snapshot always reflects the row's latest
-        ' values.
+        ' Runs on every row change, but the snapshot is written only the first time, so it keeps
+        ' the values the row was first committed with.
         Me.MemorializeOriginalVals(e.Row, "memorialization_do_not_populate")
         Me.Error40UniquePkAcrossTestResultsAndTestResultsQc(e.Row)
     End Sub
@@ -205,10 +205,10 @@ Partial Public Class OBBELIAHandler
                 row("method_detection_limit"),
                 row("reporting_detection_limit"),
                 row("quantitation_limit"))
-        ' Write only when the stored text is null or differs. Setting a column outside an edit
-        ' raises RowChanged again, so this handler re-enters once, finds the value equal, and
-        ' stops there.
-        If row.IsNull(col) OrElse row(col) <> memorializedValue Then row(col) = memorializedValue
+        ' Write only when the stored text is null, so later edits keep the original values.
+        ' Setting a column outside an edit raises RowChanged again, so this handler re-enters
+        ' once, finds the text set, and stops there.
+        If row.IsNull(col) Then row(col) = memorializedValue
     End Sub
 
 End Class

@@ -236,6 +236,8 @@ Partial Public Class OBBELIAHandler
             Case "reporting_detection_limit" ' 2.0 added
                 ERR23(e)
                 ERR06_multiple(e, New String() {"method_detection_limit", "reporting_detection_limit", "quantitation_limit"}, "detection_limit_unit")
+            Case "method_detection_limit", "detection_limit_unit", "quantitation_limit"
+                ERR06_multiple(e, New String() {"method_detection_limit", "reporting_detection_limit", "quantitation_limit"}, "detection_limit_unit")
             Case "result_type_code" ' 2.0 added
                 ERR22(e) ' 2.0 added
                 ERR23(e) ' 2.0 added

@@ -40,6 +40,10 @@ Partial Public Class OBBELIAHandler
                 'ERR06:
                 Call ERR06_multiple(e, {"method_detection_limit", "reporting_detection_limit", "quantitation_limit"}, "detection_limit_unit")
 
+            Case "method_detection_limit", "detection_limit_unit", "quantitation_limit"
+                'ERR06:
+                Call ERR06_multiple(e, {"method_detection_limit", "reporting_detection_limit", "quantitation_limit"}, "detection_limit_unit")
+
             Case "result_type_code"
                 'ERR22:
                 Call ERR22(e)
@@ -207,11 +211,11 @@ Partial Public Class OBBELIAHandler
         ' The batch table's columns must therefore start with sys_sample_code,
         ' lab_anl_method_name, analysis_date, total_or_dissolved, column_number and test_type, in
         ' that order.
-        Dim critera As String = String.Format(TEST_CRITERIA, e.Row.ItemArray)
+        Dim critera As String = TestCriteria(e.Row)
 
         ' ERR65 means a batch row has no matching result in either results table. One match in
-        ' either table clears it.
-        If TestResultsVal.Select(critera).Length > 0 OrElse TestResultsQCVal.Select(critera).Length > 0 Then
+        ' either table clears it, and so does an empty analysis_date ("##"), as in ERR28.
+        If critera.IndexOf("##") >= 0 OrElse TestResultsVal.Select(critera).Length > 0 OrElse TestResultsQCVal.Select(critera).Length > 0 Then
             'ERR65 
             Me.RemoveError(e.Row, EddErrors.ERR65)
         Else
@@ -575,7 +579,7 @@ Partial Public Class OBBELIAHandler
             Dim logDate As Object = e.Row.Item(date_field)
             Dim selectedSampleDate As Object = Me.sampleRow.Item("sample_date")
             ' The logged date may not be earlier than the parent sample's sample_date.
-            If logDate IsNot Nothing AndAlso selectedSampleDate IsNot Nothing AndAlso CDate(logDate) < CDate(selectedSampleDate) Then
+            If Not IsDBNull(logDate) AndAlso Not IsDBNull(selectedSampleDate) AndAlso CDate(logDate) < CDate(selectedSampleDate) Then
                 Me.AddError(e.Row, r.Table.Columns(date_field), EddErrors.ERR09)
             Else
                 Me.RemoveError(e.Row, r.Table.Columns(date_field), EddErrors.ERR09)

@@ -12,7 +12,26 @@ Partial Public Class OBBELIAHandler
 
 #Region " Member Variables "
 
-    Private Const TEST_CRITERIA As String = "sys_sample_code = '{0}' AND lab_anl_method_name = '{1}' AND analysis_date = #{2}# AND total_or_dissolved = '{3}' AND column_number = '{4}' AND test_type = '{5}'"
+    Private Const TEST_CRITERIA As String = "sys_sample_code = '{0}' AND lab_anl_method_name = '{1}' AND analysis_date = #{2}# AND total_or_dissolved = '{3}' AND ISNULL(column_number, '') = '{4}' AND test_type = '{5}'"
+
+    ''' <summary>
+    ''' TEST_CRITERIA for a row: quotes doubled in its text values, and analysis_date written as the
+    ''' invariant date that a filter's #...# literal reads. An empty analysis_date stays "##".
+    ''' </summary>
+    Private Function TestCriteria(ByVal row As DataRow) As String
+        Dim values As Object() = row.ItemArray
+        For i As Integer = 0 To values.Length - 1
+            If TypeOf values(i) Is String Then values(i) = CStr(values(i)).Replace("'", "''")
+        Next
+        values(2) = FilterDate(values(2))
+        Return String.Format(TEST_CRITERIA, values)
+    End Function
+
+    Private Function FilterDate(ByVal value As Object) As String
+        Dim parsed As Date
+        If Date.TryParse(value.ToString, parsed) Then Return parsed.ToString(Globalization.CultureInfo.InvariantCulture)
+        Return value.ToString
+    End Function
 
 #End Region
 
@@ -61,9 +80,10 @@ Partial Public Class OBBELIAHandler
 
         If e.Row.RowState = DataRowState.Detached OrElse IsCommentRow(e.Row) Then Exit Sub
 
-        Dim criteria As String = String.Format(TEST_CRITERIA, e.Row.ItemArray)
+        Dim criteria As String = TestCriteria(e.Row)
 
-        If TestResults.Select(criteria).Length > 0 OrElse TestResultsQC.Select(criteria).Length > 0 Then
+        ' An empty analysis_date ("##") is not matched, as in ERR28.
+        If criteria.IndexOf("##") >= 0 OrElse TestResults.Select(criteria).Length > 0 OrElse TestResultsQC.Select(criteria).Length > 0 Then
             RemoveError(e.Row, EddErrors.ERR65)
         Else
             AddError(e.Row, EddErrors.ERR65)
@@ -477,7 +497,7 @@ Partial Public Class OBBELIAHandler
             Exit Sub
         End If
 
-        Dim criteria As String = String.Format(TEST_CRITERIA, row.ItemArray)
+        Dim criteria As String = TestCriteria(row)
 
         If criteria.IndexOf("##") >= 0 OrElse IsCommentRow(row) OrElse TestBatch.Rows.Count = 0 Then
             RemoveError(row, EddErrors.ERR17)
@@ -500,10 +520,11 @@ Partial Public Class OBBELIAHandler
 
         Dim duplicateRow As DataRow = Nothing
         Dim criteria As New StringBuilder("")
-        criteria.Append(String.Format("sys_sample_code = '{0}' AND lab_anl_method_name = '{1}'", row("sys_sample_code"), row("lab_anl_method_name")))
-        criteria.Append(String.Format(" AND analysis_date = #{0}#", row("analysis_date")))
-        criteria.Append(String.Format(" AND total_or_dissolved = '{0}' AND column_number = '{1}'", row("total_or_dissolved"), row("column_number")))
-        criteria.Append(String.Format(" AND test_type = '{0}' AND cas_rn = '{1}'", row("test_type"), row("cas_rn")))
+        Dim quoted = Function(column As String) row(column).ToString.Replace("'", "''")
+        criteria.Append(String.Format("sys_sample_code = '{0}' AND lab_anl_method_name = '{1}'", quoted("sys_sample_code"), quoted("lab_anl_method_name")))
+        criteria.Append(If(row.IsNull("analysis_date"), " AND analysis_date IS NULL", String.Format(" AND analysis_date = #{0}#", FilterDate(row("analysis_date")))))
+        criteria.Append(String.Format(" AND total_or_dissolved = '{0}' AND ISNULL(column_number, '') = '{1}'", quoted("total_or_dissolved"), quoted("column_number")))
+        criteria.Append(String.Format(" AND test_type = '{0}' AND cas_rn = '{1}'", quoted("test_type"), quoted("cas_rn")))
 
         If row.Table.TableName = TestResults.TableName Then
             duplicateRow = TestResultsQC.Select(criteria.ToString()).FirstOrDefault()
@@ -668,19 +689,22 @@ Partial Public Class OBBELIAHandler
                 Exit Sub
             End If
 
-            If (.IsNull("start_depth") OrElse .Item("start_depth") = Nothing) OrElse String.IsNullOrEmpty(.Item("start_depth")) Then
+            ' The fields are required only when at least one of them is populated.
+            Dim anyPopulated As Boolean = ColHasValue(e.Row, "start_depth") OrElse ColHasValue(e.Row, "end_depth") OrElse ColHasValue(e.Row, "depth_unit")
+
+            If anyPopulated AndAlso ((.IsNull("start_depth") OrElse .Item("start_depth") = Nothing) OrElse String.IsNullOrEmpty(.Item("start_depth"))) Then
                 AddError(e.Row, e.Row.Table.Columns("start_depth"), EddErrors.ERR33)
             Else
                 RemoveError(e.Row, e.Row.Table.Columns("start_depth"), EddErrors.ERR33)
             End If
 
-            If (.IsNull("end_depth") OrElse .Item("end_depth") = Nothing) OrElse String.IsNullOrEmpty(.Item("end_depth")) Then
+            If anyPopulated AndAlso ((.IsNull("end_depth") OrElse .Item("end_depth") = Nothing) OrElse String.IsNullOrEmpty(.Item("end_depth"))) Then
                 AddError(e.Row, e.Row.Table.Columns("end_depth"), EddErrors.ERR33)
             Else
                 RemoveError(e.Row, e.Row.Table.Columns("end_depth"), EddErrors.ERR33)
             End If
 
-            If (.IsNull("depth_unit") OrElse .Item("depth_unit") = Nothing) OrElse String.IsNullOrEmpty(.Item("depth_unit")) Then
+            If anyPopulated AndAlso ((.IsNull("depth_unit") OrElse .Item("depth_unit") = Nothing) OrElse String.IsNullOrEmpty(.Item("depth_unit"))) Then
                 AddError(e.Row, e.Row.Table.Columns("depth_unit"), EddErrors.ERR33)
             Else
                 RemoveError(e.Row, e.Row.Table.Columns("depth_unit"), EddErrors.ERR33)

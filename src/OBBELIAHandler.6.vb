@@ -234,11 +234,12 @@ Partial Public Class OBBELIAHandler
             ' On EDGE, Pattern66 on result_value is always cleared before Pattern15 is evaluated.
             RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.Pattern66)
 
-            ' A present result always passes. A blank result passes as a non-detect only with a
-            ' quantitation limit, qualifier "<" and detect_flag "N"; otherwise Pattern15 is added.
+            ' A present result always passes. A blank result passes only with a quantitation
+            ' limit and either qualifier "<" with detect_flag "N" (a non-detect) or qualifier ">"
+            ' with detect_flag "Y"; otherwise Pattern15 is added.
             If Not row.IsNull("result_value") OrElse (row.IsNull("result_value") AndAlso Not row.IsNull("quantitation_limit") AndAlso row("qualifier").ToString.ToUpper = "<" AndAlso row("detect_flag").ToString.ToUpper = "N") Then
                 RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.Pattern15)
-            ElseIf Not row.IsNull("result_value") OrElse (row.IsNull("result_value") AndAlso Not row.IsNull("quantitation_limit") AndAlso row("qualifier").ToString.ToUpper = ">" AndAlso row("detect_flag").ToString.ToUpper = ">") Then
+            ElseIf Not row.IsNull("result_value") OrElse (row.IsNull("result_value") AndAlso Not row.IsNull("quantitation_limit") AndAlso row("qualifier").ToString.ToUpper = ">" AndAlso row("detect_flag").ToString.ToUpper = "Y") Then
                 RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.Pattern15)
             Else
                 AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.Pattern15)

@@ -459,6 +459,7 @@ Partial Public Class SignSubmit
                         BackgroundWorker1.ReportProgress(0, String.Empty)
                         Return
                     End Try
+                    response.Close()
 
                     BackgroundWorker1.ReportProgress(100, "Complete.")
                     Exit While
@@ -519,9 +520,8 @@ Partial Public Class SignSubmit
             Message.Show(CType(e.UserState, Exception))
         Else
             Dim status As String = CStr(e.UserState)
-            If status Is Nothing Then
-                statusStrip.Panels("progressBar").ProgressBarInfo.Value = e.ProgressPercentage
-            Else
+            statusStrip.Panels("progressBar").ProgressBarInfo.Value = e.ProgressPercentage
+            If status IsNot Nothing Then
                 statusStrip.Panels("statusText").Text = status
             End If
         End If
@@ -917,7 +917,11 @@ Partial Public Class SignSubmit
 
             Dim accounts As IEnumerable(Of IAccount) = _msal.GetAccountsAsync().ConfigureAwait(False).GetAwaiter().GetResult()
             If accounts.Count() > 0 Then
-                _authResult = Await _msal.AcquireTokenSilent(scopes, accounts.FirstOrDefault()).ExecuteAsync().ConfigureAwait(False)
+                Try
+                    _authResult = Await _msal.AcquireTokenSilent(scopes, accounts.FirstOrDefault()).ExecuteAsync().ConfigureAwait(False)
+                Catch ex As MsalUiRequiredException
+                    ' The cached account needs the user: the interactive sign-in below asks for it.
+                End Try
             End If
 
             If _authResult Is Nothing Then

@@ -23,6 +23,13 @@ Public Class CheckTests
         Has(result, "detection_limit_unit", EddErrors.ERR66)
         Host.Edit(result, "detection_limit_unit", "ug/l")
         Has(result, "detection_limit_unit", EddErrors.ERR66, False)
+        For Each section In {"TestResultsVal_v1", "TestResultsApp_v1"}
+            Dim validated = host.Row(section, "sys_sample_code", "S-1")
+            Host.Edit(validated, "quantitation_limit", "0.5")
+            Has(validated, "detection_limit_unit", EddErrors.ERR66)
+            Host.Edit(validated, "detection_limit_unit", "ug/l")
+            Has(validated, "detection_limit_unit", EddErrors.ERR66, False)
+        Next
 
         Dim level = host.Row("WaterLevel_v1", "sys_loc_code", "MW-01")
         Host.Edit(level, "corrected_depth", "12.5")
@@ -52,6 +59,8 @@ Public Class CheckTests
         Host.Edit(construction, "end_depth", "1", "depth_unit", "ft")
         Has(construction, "depth_unit", EddErrors.ERR33, False)
         Has(construction, "start_depth", EddErrors.ERR32)
+        Host.Edit(construction, "start_depth", Nothing, "end_depth", Nothing, "depth_unit", Nothing)
+        Has(construction, "start_depth", EddErrors.ERR33, False)
     End Sub
 
     <Fact>
@@ -71,6 +80,8 @@ Public Class CheckTests
             Dim result = host.Row(section, "sys_sample_code", "S-1", "analysis_date", "2024-01-07 09:00")
             Host.Edit(result, "analysis_date", "2024-01-04 09:00")
             Has(result, "analysis_date", EddErrors.ERR09)
+            Host.Edit(result, "analysis_date", Nothing)
+            Has(result, "analysis_date", EddErrors.ERR09, False)
             Host.Edit(result, "analysis_date", "2024-01-06 09:00", "prep_date", "2024-01-06 10:00")
             Has(result, "analysis_date", EddErrors.ERR09, False)
             Has(result, "prep_date", EddErrors.ERR26)
@@ -175,23 +186,29 @@ Public Class CheckTests
     <Fact>
     Public Sub AcrossSections()
         Dim host As New Host
-        Dim key = {"sys_sample_code", "S-1", "lab_anl_method_name", "SW8260", "analysis_date", "2024-01-07 09:00", "total_or_dissolved", "T", "column_number", "NA", "test_type", "INITIAL", "cas_rn", "71-43-2"}
-        Dim result = host.Row("TestResults_v1", key)
+        Dim key = {"sys_sample_code", "S'1", "lab_anl_method_name", "SW8260", "analysis_date", "2024-01-07 09:00", "total_or_dissolved", "T", "column_number", "NA", "test_type", "INITIAL", "cas_rn", "71-43-2"}
+        Dim result = host.Row("TestResults_v1", key.Concat({"result_value", "5", "result_unit", "ug/l", "chemical_name", "Benzene", "detect_flag", "Y"}).ToArray)
         Dim batch = host.Row("TestBatch_v1", "sys_sample_code", "S-2", "lab_anl_method_name", "SW8260", "analysis_date", "2024-01-07 09:00", "total_or_dissolved", "T", "column_number", "NA", "test_type", "INITIAL")
-        Host.Edit(result, "result_value", "5", "result_unit", "ug/l", "chemical_name", "Benzene", "detect_flag", "Y")
+        Host.Edit(result, "result_value", "6")
         Has(result, Nothing, EddErrors.ERR17)
         Assert.Equal("Chem:Benzene|Detect:Y|Result:5|Unit:ug/l|MDL:|RDL:|QL:", result("memorialization_do_not_populate"))
         Host.Edit(batch, "validation_date", "2024-01-08")
         Has(batch, Nothing, EddErrors.ERR65)
-        Host.Edit(batch, "sys_sample_code", "S-1")
+        Host.Edit(batch, "sys_sample_code", "S'1")
         Has(batch, Nothing, EddErrors.ERR65, False)
-        Host.Edit(result, "result_value", "6")
+        Host.Edit(result, "result_value", "7")
         Has(result, Nothing, EddErrors.ERR17, False)
 
         Dim qc = host.Row("TestResultsQC_v1", key)
         Host.Edit(qc, "result_value", "7")
         Has(qc, Nothing, EddErrors.ERR40)
         Has(result, Nothing, EddErrors.ERR40)
+        Host.Edit(qc, "analysis_date", Nothing)
+        Host.Edit(result, "analysis_date", Nothing)
+        Has(result, Nothing, EddErrors.ERR40)
+        Host.Edit(batch, "sys_sample_code", "S-2")
+        Host.Edit(batch, "analysis_date", Nothing)
+        Has(batch, Nothing, EddErrors.ERR65, False)
 
         Dim validationBatch = host.Row("TestBatchVal_v1", "sys_sample_code", "S-3", "analysis_date", "2024-01-07 09:00")
         Host.Edit(validationBatch, "validation_date", "2024-01-08")
@@ -202,6 +219,22 @@ Public Class CheckTests
         Dim sample = host.Row("LabSample_v1", "sys_sample_code", "S-1")
         Host.Edit(sample, "sample_name", "one")
         Has(sample, Nothing, EddErrors.ERR22)
+    End Sub
+
+    <Fact>
+    Public Sub AcrossSections_UsersCultureAndEmptyColumnNumber()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Dim host As New Host
+            Dim key = {"sys_sample_code", "S-1", "lab_anl_method_name", "SW8260", "analysis_date", "07/01/2024 09:00", "total_or_dissolved", "T", "test_type", "INITIAL"}
+            Dim result = host.Row("TestResults_v1", key)
+            host.Row("TestBatch_v1", key)
+            Host.Edit(result, "result_value", "5")
+            Has(result, Nothing, EddErrors.ERR17, False)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

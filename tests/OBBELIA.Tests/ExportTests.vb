@@ -128,8 +128,16 @@ Public Class ExportTests
         Dim level = host.Row("WaterLevel_v1", "sys_loc_code", "MW-01", "lnapl_cas_rn", "LNAPL", "dnapl_cas_rn", "DNAPL")
         Assert.Equal("LNAPL", host.Handler.Populate_lnapl_analyte_detail(level, equipmentRow))
         Assert.Equal("DNAPL", host.Handler.Populate_dnapl_analyte_detail(level, equipmentRow))
+        Assert.Equal("LNAPL", host.Handler.Populate_lnapl_analyte_detail(level, equipmentRow))
         Assert.Equal({"LNAPL", "DNAPL"}, data.Tables("rt_analyte_detail").Rows.Cast(Of DataRow).Select(Function(r) r("cas_rn")))
         Assert.Equal("R", data.Tables("rt_analyte_detail").Rows(0)("status_flag"))
+
+        Dim geo = host.Row("GeoSample_v1", "geo_sample_code", "G-1")
+        Dim atterberg = New DataTable("dt_atterberg")
+        atterberg.Columns.Add("sys_sample_code")
+        Dim atterbergRow = atterberg.NewRow
+        Assert.True(IsDBNull(host.Handler.GetLiquidLimit(geo, atterbergRow)))
+        Assert.Equal("G-1", atterbergRow("sys_sample_code"))
     End Sub
 
     <Fact>
