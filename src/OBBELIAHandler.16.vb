@@ -408,15 +408,17 @@ Partial Public Class OBBELIAHandler
     Public Function Populate_lnapl_analyte_detail(eddRow As DataRow, targetRow As DataRow) As String
         ' Values are positional and must follow rt_analyte_detail's column order. A row is added
         ' only for a cas_rn not already present.
-        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select(String.Format("cas_rn = '{0}'", eddRow("lnapl_cas_rn").ToString.Replace("'", "''"))).Length = 0 Then
-            targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        Dim table As DataTable = targetRow.Table.DataSet.Tables("rt_analyte_detail")
+        If table.Select(String.Format("cas_rn = '{0}'", eddRow("lnapl_cas_rn").ToString.Replace("'", "''"))).Length = 0 Then
+            table.Rows.Add(eddRow("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
         End If
         Return eddRow("lnapl_cas_rn")
 
     End Function
     Public Function Populate_dnapl_analyte_detail(eddRow As DataRow, targetRow As DataRow) As String
-        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select(String.Format("cas_rn = '{0}'", eddRow("dnapl_cas_rn").ToString.Replace("'", "''"))).Length = 0 Then
-            targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        Dim table As DataTable = targetRow.Table.DataSet.Tables("rt_analyte_detail")
+        If table.Select(String.Format("cas_rn = '{0}'", eddRow("dnapl_cas_rn").ToString.Replace("'", "''"))).Length = 0 Then
+            table.Rows.Add(eddRow("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
         End If
         Return eddRow("dnapl_cas_rn")
 
