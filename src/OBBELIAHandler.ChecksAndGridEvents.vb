@@ -97,7 +97,7 @@ Partial Public Class OBBELIAHandler
         Dim resultVal As Double
         Dim paramCode, resultUnit, locationCode As String
         Dim isLocation As Boolean
-        Dim temp, analyticMethod, filter As String
+        Dim actionLevelCode, analyticMethod, filter As String
         Dim dRows() As DataRow
 
         Try
@@ -117,7 +117,7 @@ Partial Public Class OBBELIAHandler
             ' matched by sys_loc_code; otherwise the first level's code applies to all rows.
             If Not actionLevelsList(0).Location Is Nothing AndAlso actionLevelsList(0).Location.Trim() <> String.Empty Then isLocation = True
 
-            temp = String.Empty
+            actionLevelCode = String.Empty
 
             If isLocation Then
                 ' A row with a blank location never matches, so no action level applies. Locations
@@ -125,16 +125,16 @@ Partial Public Class OBBELIAHandler
                 If Not locationCode = String.Empty Then
                     For Each item As ActionLevel In actionLevelsList
                         If item.Location.ToUpper = locationCode.ToUpper Then
-                            temp = item.Name
+                            actionLevelCode = item.Name
                             Exit For
                         End If
                     Next
                 End If
             Else
-                temp = actionLevelsList(0).Name
+                actionLevelCode = actionLevelsList(0).Name
             End If
 
-            If temp = String.Empty Then
+            If actionLevelCode = String.Empty Then
                 'Action level does not exist
                 RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.Pattern13)
                 Exit Sub
@@ -150,13 +150,13 @@ Partial Public Class OBBELIAHandler
                 analyticMethod = "FIELD MEASURE"
             End If
 
-            filter = $"param_code='{paramCode.Replace("'", "''")}' and action_level_code='{temp.Replace("'", "''")}' and (warning_level is not null or warning_level_min is not null) and unit is not null and LEN(unit) > 0 and analytic_method='{analyticMethod}' and fraction='N' and matrix='{row("sample_matrix_code").ToString.Replace("'", "''")}'"
+            filter = $"param_code='{paramCode.Replace("'", "''")}' and action_level_code='{actionLevelCode.Replace("'", "''")}' and (warning_level is not null or warning_level_min is not null) and unit is not null and LEN(unit) > 0 and analytic_method='{analyticMethod}' and fraction='N' and matrix='{row("sample_matrix_code").ToString.Replace("'", "''")}'"
             dRows = FormatDefinition.package.Tables("dt_action_level_parameter").Select(filter)
 
             ' When several action-level rows match, only the first is used.
             If dRows.Length > 0 Then
                 Dim dRow As DataRow = dRows(0)
-                Dim tempVal As Double
+                Dim conversionFactor As Double
 
                 ' Units compare case-insensitively. The conversion row must map this exact
                 ' reported unit to the action level's unit; a result of 250 with factor 0.001 is
@@ -171,8 +171,8 @@ Partial Public Class OBBELIAHandler
                         Exit Sub
                     End If
                     'Unit Conversion
-                    tempVal = Double.Parse(dRows(0)("conversion_factor").ToString())
-                    resultVal = resultVal * tempVal
+                    conversionFactor = Double.Parse(dRows(0)("conversion_factor").ToString())
+                    resultVal = resultVal * conversionFactor
                 End If
 
                 ' Both limits are inclusive. With min 6.5 and max 8.5, results 6.5 and 8.5 pass,
@@ -305,7 +305,7 @@ Partial Public Class OBBELIAHandler
                 Case LocationParameter.TableName
                     LocationParameter_Refresh(sender, e, edp)
                 Case SampleParameter.TableName
-                    SmapleParameter_Refresh(sender, e, edp)
+                    SampleParameter_Refresh(sender, e, edp)
             End Select
         Catch ex As Exception
         End Try

@@ -6,10 +6,6 @@ Partial Public Class OBBELIAHandler
     Inherits EddCustomHandler
 
 
-#Region " Variables "
-
-#End Region
-
     Private Sub CheckTestResultsApp_v1(sender As Object, e As DataColumnChangeEventArgs)
         ' Column names are lowercased before matching, so each case label must be written in
         ' lowercase.
@@ -211,11 +207,11 @@ Partial Public Class OBBELIAHandler
         ' The batch table's columns must therefore start with sys_sample_code,
         ' lab_anl_method_name, analysis_date, total_or_dissolved, column_number and test_type, in
         ' that order.
-        Dim critera As String = TestCriteria(e.Row)
+        Dim criteria As String = TestCriteria(e.Row)
 
         ' ERR65 means a batch row has no matching result in either results table. One match in
         ' either table clears it, and so does an empty analysis_date ("##"), as in ERR28.
-        If critera.IndexOf("##") >= 0 OrElse TestResultsVal.Select(critera).Length > 0 OrElse TestResultsQCVal.Select(critera).Length > 0 Then
+        If criteria.IndexOf("##") >= 0 OrElse TestResultsVal.Select(criteria).Length > 0 OrElse TestResultsQCVal.Select(criteria).Length > 0 Then
             'ERR65 
             Me.RemoveError(e.Row, EddErrors.ERR65)
         Else
@@ -256,9 +252,9 @@ Partial Public Class OBBELIAHandler
             ' A Static local in an instance method keeps one counter per handler instance across
             ' calls. The first unmapped standard error gets 136, the next distinct one 137, and so
             ' on. The dictionary makes repeat lookups return the same code.
-            Static _actionLevelIndex As Integer = 136
-            Dim customError As EddErrors = CType(_actionLevelIndex, EddErrors)
-            _actionLevelIndex += 1
+            Static _customErrorIndex As Integer = 136
+            Dim customError As EddErrors = CType(_customErrorIndex, EddErrors)
+            _customErrorIndex += 1
             standardErrorDict.Add(stdError, customError)
             standardErrorMessagesDict.Add(customError, message)
             Return customError
@@ -489,14 +485,12 @@ Partial Public Class OBBELIAHandler
             End If
         Next
 
-        With e.Row
-            Dim unitHasValue As Boolean = Me.ColHasValue(e.Row, unitColumn)
-            If Not hasValue AndAlso unitHasValue Then
-                Me.AddError(e.Row, e.Row.Table.Columns(lastValueColumn), EddErrors.ERR66)
-            ElseIf hasValue AndAlso Not unitHasValue Then
-                Me.AddError(e.Row, e.Row.Table.Columns(unitColumn), EddErrors.ERR66)
-            End If
-        End With
+        Dim unitHasValue As Boolean = Me.ColHasValue(e.Row, unitColumn)
+        If Not hasValue AndAlso unitHasValue Then
+            Me.AddError(e.Row, e.Row.Table.Columns(lastValueColumn), EddErrors.ERR66)
+        ElseIf hasValue AndAlso Not unitHasValue Then
+            Me.AddError(e.Row, e.Row.Table.Columns(unitColumn), EddErrors.ERR66)
+        End If
 
 
     End Sub
@@ -509,15 +503,15 @@ Partial Public Class OBBELIAHandler
         If Me.IsLoading Then Exit Sub 'To bypass this code during the Load data event
         If e.Row.RowState = DataRowState.Detached Then Exit Sub
         Dim result As Double
-        Dim r1 = e.Row
-        If Not r1.IsNull(e.Column) AndAlso Not r1.IsNull("sys_sample_code") AndAlso _
-                   Double.TryParse(r1(e.Column).ToString, result) AndAlso result < 0 AndAlso _
-                  Me.LabSample.Select(String.Format("sys_sample_code='{0}' and (sample_type_code='MS' or sample_type_code='MSD')", r1("sys_sample_code").ToString.Replace("'", "''"))).Length = 0 Then
+        Dim r = e.Row
+        If Not r.IsNull(e.Column) AndAlso Not r.IsNull("sys_sample_code") AndAlso _
+                   Double.TryParse(r(e.Column).ToString, result) AndAlso result < 0 AndAlso _
+                  Me.LabSample.Select(String.Format("sys_sample_code='{0}' and (sample_type_code='MS' or sample_type_code='MSD')", r("sys_sample_code").ToString.Replace("'", "''"))).Length = 0 Then
             Me.AddError(e.Row, e.Column, EddErrors.ERR18)
         Else
             Me.RemoveError(e.Row, e.Column, EddErrors.ERR18)
         End If
-        r1 = Nothing
+        r = Nothing
     End Sub
 #End Region
 

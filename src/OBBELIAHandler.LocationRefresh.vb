@@ -50,7 +50,7 @@ Partial Public Class OBBELIAHandler
 
                 'LOAD LOCATION
 
-            Case "observation_date", "source_scale", "subcontractor_name_code", "horz_datum_code", "horz_collect_method_code", "elev_datum_code", "elev_collect_method_code", "elev_collect_method_code", "verification_code", "reference_point", "geometric_type_code", "rank"
+            Case "observation_date", "source_scale", "subcontractor_name_code", "horz_datum_code", "horz_collect_method_code", "elev_datum_code", "elev_collect_method_code", "verification_code", "reference_point", "geometric_type_code", "rank"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("coord_type_code"))
                 'May need to change this to coord_identifier depending on how we need to handle coordinate integration
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("coord_identifier"))

@@ -25,7 +25,7 @@ Partial Public Class OBBELIAHandler
 
 #Region " Conditional Population Determiner Subs "
 
-    Private Sub SmapleParameter_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
+    Private Sub SampleParameter_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
         ' Column keys are compared in lower case. Editing either cell of the pair re-runs
         ' AfterCellUpdate on both, value first.
         Select Case e.Cell.Column.Key.ToLower
@@ -73,12 +73,10 @@ Partial Public Class OBBELIAHandler
             End If
             cells.Item("file_date").value = File.GetCreationTime(filename)
             Try
-                Dim tempuni As Text.UnicodeEncoding
-                tempuni = New Text.UnicodeEncoding
                 ' The cell holds the marker "edp.file::" plus the full path, not the file bytes.
                 ' With UTF-16 at 2 bytes per char, a 20-char path gives 60 bytes, or 80 Base64
                 ' chars.
-                cells.item("content").value = Convert.ToBase64String(tempuni.GetBytes("edp.file::" + filename))
+                cells.item("content").value = Convert.ToBase64String(New Text.UnicodeEncoding().GetBytes("edp.file::" + filename))
             Catch ex As Exception
 
             Finally
@@ -96,7 +94,7 @@ Partial Public Class OBBELIAHandler
     End Function
     Private Function GetRemapCode() As String
         Dim results() As DataRow
-        results = CType(FormatDefinition.package, DataSet).Tables("rt_remap").Select(String.Format("remark='{0}'", FormatDefinition.package.Connection.SelectedFacility.Code.Replace("'", "''")))
+        results = FormatDefinition.package.Tables("rt_remap").Select(String.Format("remark='{0}'", FormatDefinition.package.Connection.SelectedFacility.Code.Replace("'", "''")))
         If results.Length > 0 Then
             Return results(0)("remap_code").ToString()
         Else
@@ -490,9 +488,7 @@ Partial Public Class OBBELIAHandler
 
         Dim file_date As Date = CType(eddRow("file_date"), Date)
         ' Seconds and fractions are dropped, so 14:37:52.8 becomes 14:37:00.
-        Dim to_the_minute As Date = New Date(file_date.Year, file_date.Month, file_date.Day, file_date.Hour, file_date.Minute, 0)
-
-        Return to_the_minute
+        Return New Date(file_date.Year, file_date.Month, file_date.Day, file_date.Hour, file_date.Minute, 0)
 
     End Function
 

@@ -4,9 +4,6 @@ Imports EarthSoft.Common
 Partial Public Class OBBELIAHandler
     Inherits EddCustomHandler
 
-#Region "Relation Fields - alphabetical"
-#End Region
-
 #Region "CheckValue"
 
 #Region "CheckValue TestResultsQC - v1 & v2"

@@ -160,7 +160,7 @@ Partial Public Class OBBELIAHandler
             Case "reporting_detection_limit", "method_detection_limit", "quantitation_limit", "detection_limit_unit"
                 ' All the limit columns share detection_limit_unit, so a change to any limit or to
                 ' the unit rechecks them together.
-                Dim cols As String() = New String() {"reporting_detection_limit", "method_detection_limit", "reporting_detection_limit", "quantitation_limit"}
+                Dim cols As String() = New String() {"reporting_detection_limit", "method_detection_limit", "quantitation_limit"}
                 Me.ERR06_multiple(e, cols, "detection_limit_unit")
                 ' Of the limit columns, only reporting_detection_limit also feeds ERR23.
                 If e.Column.ColumnName.ToLower = "reporting_detection_limit" Then Me.ERR23(e)

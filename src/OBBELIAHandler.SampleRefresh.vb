@@ -17,12 +17,12 @@ Partial Public Class OBBELIAHandler
     ''' depend on it. Any other column triggers nothing.
     ''' </summary>
     Private Sub FieldResults_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
-        Dim s As Object
+        Dim columnKey As Object
         ' Keys are lowercased before matching, so every Case label below must stay lowercase or it
         ' will never match.
-        s = e.Cell.Column.Key.ToLower
+        columnKey = e.Cell.Column.Key.ToLower
 
-        Select Case s
+        Select Case columnKey
             Case "cas_rn"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("result_value"))
             Case "sys_loc_code", "result_unit", "sample_matrix_code"
@@ -40,9 +40,9 @@ Partial Public Class OBBELIAHandler
 
     End Sub
     Private Sub FieldSample_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
-        Dim s As Object
-        s = e.Cell.Column.Key.ToLower
-        Select Case s
+        Dim columnKey As Object
+        columnKey = e.Cell.Column.Key.ToLower
+        Select Case columnKey
             Case "sample_type_code"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sys_loc_code"))
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("parent_sample_code"))
@@ -58,9 +58,9 @@ Partial Public Class OBBELIAHandler
 
     End Sub
     Private Sub LabSample_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
-        Dim s As Object
-        s = e.Cell.Column.Key.ToLower
-        Select Case s
+        Dim columnKey As Object
+        columnKey = e.Cell.Column.Key.ToLower
+        Select Case columnKey
             Case "sample_type_code"
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("parent_sample_code"))
             Case "sample_date"

@@ -6,7 +6,7 @@ Imports System.Data.OleDb
 Partial Public Class OBBELIAHandler
     Inherits EarthSoft.EDP.EddCustomHandler
 
-#Region "Private Handelers"
+#Region "Private Handlers"
 
 #Region "Test_Results_QC"
 

@@ -108,14 +108,14 @@ Partial Public Class OBBELIAHandler
             If .RowState = DataRowState.Detached Then
                 Exit Sub
             End If
-            Dim strValue As String
+            Dim sysLocCode As String
 
             If Connection IsNot Nothing AndAlso Not .IsNull("sys_loc_code") AndAlso .Item("sys_loc_code").ToString.Length > 0 Then
-                strValue = .Item("sys_loc_code").ToString
+                sysLocCode = .Item("sys_loc_code").ToString
 
                 'First try the package
                 If Location.Rows.Count > 0 Then
-                    If Location.Rows.Find(strValue) IsNot Nothing Then
+                    If Location.Rows.Find(sysLocCode) IsNot Nothing Then
                         RemoveError(e.Row, e.Column, EddErrors.ERR24)
                         Exit Sub
                     End If
@@ -123,24 +123,24 @@ Partial Public Class OBBELIAHandler
                 End If
 
 
-                If _dbLocations.ContainsKey(strValue) Then
-                    If _dbLocations.Item(strValue) Then
+                If _dbLocations.ContainsKey(sysLocCode) Then
+                    If _dbLocations.Item(sysLocCode) Then
                         RemoveError(e.Row, e.Column, EddErrors.ERR24)
                     Else
                         AddError(e.Row, e.Column, EddErrors.ERR24)
                     End If
                 Else
 
-                    Dim sql As String = String.Format("select count(*) from dt_location where facility_id={0} and sys_loc_code='{1}'", Connection.FacilityId, strValue.Replace("'", "''"))
+                    Dim sql As String = String.Format("select count(*) from dt_location where facility_id={0} and sys_loc_code='{1}'", Connection.FacilityId, sysLocCode.Replace("'", "''"))
 
                     Dim result As Object = Connection.ExecuteScalar(sql)
 
                     If result IsNot Nothing AndAlso CInt(result) > 0 Then
                         RemoveError(e.Row, e.Column, EddErrors.ERR24)
-                        _dbLocations.Add(strValue, True)
+                        _dbLocations.Add(sysLocCode, True)
                     Else
                         AddError(e.Row, e.Column, EddErrors.ERR24)
-                        _dbLocations.Add(strValue, False)
+                        _dbLocations.Add(sysLocCode, False)
                     End If
                 End If
             Else
@@ -722,13 +722,13 @@ Partial Public Class OBBELIAHandler
         End If
 
         With e.Row
-            Dim hasStartDepth As Object = (.IsNull("start_depth")) OrElse (.Item("start_depth") = Nothing)
-            Dim hasEndDepth As Object = (.IsNull("end_depth")) OrElse (.Item("end_depth") = Nothing)
+            Dim startDepthMissing As Boolean = (.IsNull("start_depth")) OrElse (.Item("start_depth") = Nothing)
+            Dim endDepthMissing As Boolean = (.IsNull("end_depth")) OrElse (.Item("end_depth") = Nothing)
 
-            If hasStartDepth AndAlso Not hasEndDepth Then
+            If startDepthMissing AndAlso Not endDepthMissing Then
                 AddError(e.Row, e.Row.Table.Columns("start_depth"), EddErrors.ERR35)
                 RemoveError(e.Row, e.Row.Table.Columns("end_depth"), EddErrors.ERR34)
-            ElseIf Not hasStartDepth AndAlso hasEndDepth Then
+            ElseIf Not startDepthMissing AndAlso endDepthMissing Then
                 AddError(e.Row, e.Row.Table.Columns("end_depth"), EddErrors.ERR34)
                 RemoveError(e.Row, e.Row.Table.Columns("start_depth"), EddErrors.ERR35)
             Else

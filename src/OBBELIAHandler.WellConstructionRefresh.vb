@@ -12,16 +12,16 @@ Partial Public Class OBBELIAHandler
     ''' </summary>
     Private Sub WellConstruction_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
         'Call the grid EventHandler functions.
-        Dim ck As Object = e.Cell.Column.Key.ToLower
+        Dim columnKey As Object = e.Cell.Column.Key.ToLower
 
         ' Any one of the three depth cells re-runs update logic on all three, keeping their checks
         ' consistent.
-        If ck = "start_depth" OrElse ck = "end_depth" OrElse ck = "depth_unit" Then
+        If columnKey = "start_depth" OrElse columnKey = "end_depth" OrElse columnKey = "depth_unit" Then
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("start_depth"))
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("end_depth"))
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("depth_unit"))
 
-        ElseIf ck = "inner_diameter" OrElse ck = "outer_diameter" OrElse ck = "diameter_unit" Then
+        ElseIf columnKey = "inner_diameter" OrElse columnKey = "outer_diameter" OrElse columnKey = "diameter_unit" Then
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("inner_diameter"))
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("outer_diameter"))
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("diameter_unit"))

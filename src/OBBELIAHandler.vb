@@ -91,10 +91,9 @@ Partial Public Class OBBELIAHandler
         sampleTypeCode_for_ERR21.Add("MS")
         sampleTypeCode_for_ERR21.Add("SD")
         sampleTypeCode_for_ERR21.Add("MSD")
-        ' "STRING".GetType() is System.String.
-        _dbSamples.Columns.Add("sys_sample_code", "STRING".GetType())
+        _dbSamples.Columns.Add("sys_sample_code", GetType(String))
         _dbSamples.Columns.Add("sample_date", GetType(DateTime))
-        _dbSamples.Columns.Add("sys_loc_code", "STRING".GetType())
+        _dbSamples.Columns.Add("sys_loc_code", GetType(String))
         ' The key is sys_sample_code, so adding the same sample code twice throws a
         ' ConstraintException.
         _dbSamples.PrimaryKey = New DataColumn() {_dbSamples.Columns("sys_sample_code")}
