@@ -55,11 +55,11 @@ Partial Public Class SignSubmit
 
         Dim factable = "Facility_v1"
         If Not isEdge Then
-            Dim labrows() = CType(m_EFD, DataSet).Tables("LabSample_v1").Select(String.Format("({0} is null or {0} not like '#%') and sample_delivery_group is not null", CType(m_EFD, DataSet).Tables("LabSample_v1").Columns(0).ColumnName))
+            Dim labrows() = m_EFD.Tables("LabSample_v1").Select(String.Format("({0} is null or {0} not like '#%') and sample_delivery_group is not null", m_EFD.Tables("LabSample_v1").Columns(0).ColumnName))
             If labrows.Length > 0 Then
                 txtSdg.Text = labrows(0)("sample_delivery_group").ToString()
             Else
-                Dim cocRows() = CType(m_EFD, DataSet).Tables("COC_v1").Select(String.Format("({0} is null or {0} not like '#%') and chain_of_custody is not null", CType(m_EFD, DataSet).Tables("COC_v1").Columns(0).ColumnName))
+                Dim cocRows() = m_EFD.Tables("COC_v1").Select(String.Format("({0} is null or {0} not like '#%') and chain_of_custody is not null", m_EFD.Tables("COC_v1").Columns(0).ColumnName))
                 If cocRows.Length > 0 Then
                     txtSdg.Text = cocRows(0)("chain_of_custody").ToString()
                 End If
@@ -69,7 +69,7 @@ Partial Public Class SignSubmit
         End If
 
 
-        For Each Facrow As DataRow In CType(m_EFD, DataSet).Tables(factable).Rows
+        For Each Facrow As DataRow In m_EFD.Tables(factable).Rows
             If Not IsCommentRow(Facrow) Then
                 cmbFacilityCode.Text = Facrow("facility_code").ToString
                 Me.incomingFacilityCode = Facrow("facility_code").ToString
@@ -82,13 +82,13 @@ Partial Public Class SignSubmit
             End If
         Next
 
-        If cmbFacilityCode.Items.Count = 0 AndAlso CType(m_EFD.package, DataSet).Tables.Contains("dt_facility") Then
-            For Each Facrow As DataRow In CType(m_EFD.package, DataSet).Tables("dt_facility").Rows
+        If cmbFacilityCode.Items.Count = 0 AndAlso m_EFD.package.Tables.Contains("dt_facility") Then
+            For Each Facrow As DataRow In m_EFD.package.Tables("dt_facility").Rows
                 cmbFacilityCode.Items.Add(Facrow("facility_code").ToString)
             Next
         End If
-        If cmbFacilityName.Items.Count = 0 AndAlso CType(m_EFD.package, DataSet).Tables.Contains("dt_facility") Then
-            For Each Facrow As DataRow In CType(m_EFD.package, DataSet).Tables("dt_facility").Select("facility_name is not null", "facility_name ASC")
+        If cmbFacilityName.Items.Count = 0 AndAlso m_EFD.package.Tables.Contains("dt_facility") Then
+            For Each Facrow As DataRow In m_EFD.package.Tables("dt_facility").Select("facility_name is not null", "facility_name ASC")
                 cmbFacilityName.Items.Add(Facrow("facility_name").ToString)
             Next
         End If
@@ -211,7 +211,7 @@ Partial Public Class SignSubmit
     End Sub
 
     Private Sub SignSubmitEdd(ByVal type As SignSubmitType)
-        Dim openFileDialog As New SaveFileDialog
+        Dim saveFileDialog As New SaveFileDialog
         Dim user As CurrentUser = CurrentUser.GetCurrentUser
         Dim prefix As String = m_EFD.Schema.Id
         Try
@@ -293,7 +293,7 @@ Partial Public Class SignSubmit
                     statusStrip.Panels("progressBar").Visible = True
                     BackgroundWorker1.RunWorkerAsync()
                 Case SignSubmitType.Save
-                    With openFileDialog
+                    With saveFileDialog
                         .InitialDirectory = Settings.GetLocalWorkingFolder
                         .AddExtension = True
                         .Title = "Save Data File As"
@@ -304,8 +304,8 @@ Partial Public Class SignSubmit
                             .FileName = String.Empty
                         End If
                     End With
-                    If openFileDialog.FileName.Length > 0 Then
-                        If m_EFD.SignAndSave(openFileDialog.FileName, UserName, HashedPwd) Then
+                    If saveFileDialog.FileName.Length > 0 Then
+                        If m_EFD.SignAndSave(saveFileDialog.FileName, UserName, HashedPwd) Then
                             Message.Show("EDD Signed and Saved")
                             Me.Close()
                         End If
@@ -324,16 +324,16 @@ Partial Public Class SignSubmit
         Dim commitType As String = GetCommitType()
         Dim eddFileName As String
 
-        Dim edfname As String = String.Empty
-        Dim acvname As String = String.Empty
+        Dim jobSeriesPart As String = String.Empty
+        Dim revisionPart As String = String.Empty
 
 
         If txtJsn.Text.Length > 0 Then
-            edfname = "+" & txtJsn.Text
+            jobSeriesPart = "+" & txtJsn.Text
         End If
 
         If txtRev.Text.Length > 0 Then
-            acvname = "_" & txtRev.Text
+            revisionPart = "_" & txtRev.Text
         End If
 
         Dim culture As String = Invoke(Function() CType(cboCulture.SelectedItem, KeyValuePair(Of String, String)).Key)
@@ -343,8 +343,8 @@ Partial Public Class SignSubmit
                        facilityCode,
                        m_EFD.Schema.Id,
                        txtSdg.Text,
-                       edfname,
-                       acvname,
+                       jobSeriesPart,
+                       revisionPart,
                        commitType,
                        culture
                        )
@@ -410,7 +410,7 @@ Partial Public Class SignSubmit
             End If
 
             request.Method = "POST"
-            CType(request, HttpWebRequest).Headers("Authorization") = authString
+            request.Headers("Authorization") = authString
             request.ContentType = "application/vnd.equis+json"
 
 
@@ -424,7 +424,7 @@ Partial Public Class SignSubmit
             End With
             Dim pointer As Integer = 0
 
-            Dim e1 As Double = 0
+            Dim lastReported As Double = 0
             Dim response As HttpWebResponse
             While pointer < buffer.Length
                 If BackgroundWorker1.CancellationPending Then
@@ -495,14 +495,14 @@ Partial Public Class SignSubmit
                 request = WebRequest.Create(response.Headers("Location"))
                 response.Close()
                 request.Method = "PATCH"
-                CType(request, HttpWebRequest).Headers("Authorization") = authString
+                request.Headers("Authorization") = authString
                 request.ContentType = "application/vnd.equis+json"
 
                 pointer += packetSize
 
-                If pointer / buffer.Length - e1 >= 0.01 Then
+                If pointer / buffer.Length - lastReported >= 0.01 Then
                     BackgroundWorker1.ReportProgress(pointer / buffer.Length * 100, String.Format("Sending EDD ... {0}", bodyjson("ContentRange").Value(Of String)))
-                    e1 = pointer / buffer.Length
+                    lastReported = pointer / buffer.Length
                 End If
             End While
 
@@ -546,7 +546,7 @@ Partial Public Class SignSubmit
 
 
     Private Function IsCommentRow(ByVal row As DataRow) As Boolean
-        For Each comm As String In CType(m_EFD, EarthSoft.EDP.EddFormatDefinition).CommentIndicator
+        For Each comm As String In m_EFD.CommentIndicator
             If (row.Item(0).ToString().StartsWith(comm)) Then
                 Return True
             End If
@@ -555,36 +555,36 @@ Partial Public Class SignSubmit
     End Function
     Private Sub txtFacilityAddress1_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtFacilityAddress1.TextChanged
 
-        Dim factor = GetFacilityRow()
+        Dim facilityRow = GetFacilityRow()
 
-        If factor IsNot Nothing Then
-            factor("address_1") = txtFacilityAddress1.Text
+        If facilityRow IsNot Nothing Then
+            facilityRow("address_1") = txtFacilityAddress1.Text
         End If
     End Sub
 
     Private Sub txtFacilityAddress2_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtFacilityAddress2.TextChanged
 
-        Dim factor = GetFacilityRow()
+        Dim facilityRow = GetFacilityRow()
 
-        If factor IsNot Nothing Then
-            factor("address_2") = txtFacilityAddress2.Text
+        If facilityRow IsNot Nothing Then
+            facilityRow("address_2") = txtFacilityAddress2.Text
         End If
     End Sub
 
 
     Private Sub txtFacilityCity_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtFacilityCity.TextChanged
-        Dim factor = GetFacilityRow()
+        Dim facilityRow = GetFacilityRow()
 
-        If factor IsNot Nothing Then
-            factor("city") = txtFacilityCity.Text
+        If facilityRow IsNot Nothing Then
+            facilityRow("city") = txtFacilityCity.Text
         End If
     End Sub
 
     Private Sub txtFacilityState_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtFacilityState.TextChanged
-        Dim factor = GetFacilityRow()
+        Dim facilityRow = GetFacilityRow()
 
-        If factor IsNot Nothing Then
-            factor("state") = txtFacilityState.Text
+        If facilityRow IsNot Nothing Then
+            facilityRow("state") = txtFacilityState.Text
         End If
     End Sub
 
@@ -600,7 +600,7 @@ Partial Public Class SignSubmit
         If isEdge Then
             factable = "Facility_ReadOnly"
         End If
-        Dim t As DataTable = CType(m_EFD, DataSet).Tables(factable)
+        Dim t As DataTable = m_EFD.Tables(factable)
 
 
         rows = t.Select(String.Format("facility_code='{0}'", cmbFacilityCode.Text.Replace("'", "''")))
@@ -686,8 +686,7 @@ Partial Public Class SignSubmit
                 If incomingFacilityCode IsNot Nothing And facilityList IsNot Nothing And facilityList.Count > 0 Then
                     Dim found As Boolean = False
                     For Each kvp As KeyValuePair(Of String, Facility) In facilityList
-                        Dim key As String = kvp.Key
-                        Dim facilityObj As Facility = facilityList(key)
+                        Dim facilityObj As Facility = kvp.Value
                         If facilityObj.Id <= 0 Then
                             Continue For
                         End If
@@ -719,8 +718,8 @@ Partial Public Class SignSubmit
             End If
         Else
             'Name vs Code
-            If CType(m_EFD.package, DataSet).Tables.Contains("dt_facility") Then
-                Dim Facrows As DataRow() = CType(m_EFD.package, DataSet).Tables("dt_facility").Select(String.Format("facility_code='{0}'", cmbFacilityCode.Text.Replace("'", "''")))
+            If m_EFD.package.Tables.Contains("dt_facility") Then
+                Dim Facrows As DataRow() = m_EFD.package.Tables("dt_facility").Select(String.Format("facility_code='{0}'", cmbFacilityCode.Text.Replace("'", "''")))
                 If Facrows.Length > 0 Then
                     Dim Facrow As DataRow = Facrows(0)
                     cmbFacilityName.Text = Facrow("facility_name").ToString
@@ -743,9 +742,9 @@ Partial Public Class SignSubmit
         Dim FacilityObj As Facility = Nothing
         If facilityList.Count > 0 AndAlso cmbFacilityName.Text.Length > 0 Then
             Dim facName As String = cmbFacilityName.Text
-            For Each kvp As Facility In facilityList.Values
-                If kvp.Name = facName Then
-                    FacilityObj = kvp
+            For Each fac As Facility In facilityList.Values
+                If fac.Name = facName Then
+                    FacilityObj = fac
                 End If
             Next
 
@@ -760,8 +759,8 @@ Partial Public Class SignSubmit
                 ClearFacilityFields()
             End If
         Else
-            If CType(m_EFD.package, DataSet).Tables.Contains("dt_facility") Then
-                Dim Facrows As DataRow() = CType(m_EFD.package, DataSet).Tables("dt_facility").Select(String.Format("facility_name='{0}'", cmbFacilityName.Text.Replace("'", "''")))
+            If m_EFD.package.Tables.Contains("dt_facility") Then
+                Dim Facrows As DataRow() = m_EFD.package.Tables("dt_facility").Select(String.Format("facility_name='{0}'", cmbFacilityName.Text.Replace("'", "''")))
                 If Facrows.Length > 0 Then
                     Dim Facrow As DataRow = Facrows(0)
                     cmbFacilityCode.Text = Facrow("facility_code").ToString
@@ -809,7 +808,7 @@ Partial Public Class SignSubmit
                     authString = String.Format("Bearer {0}", _authResult.IdToken)
                 End If
 
-                CType(request, HttpWebRequest).Headers("Authorization") = authString
+                request.Headers("Authorization") = authString
                 response = request.GetResponse
                 sr = New StreamReader(response.GetResponseStream)
                 Dim json As String = sr.ReadToEnd()
@@ -832,7 +831,7 @@ Partial Public Class SignSubmit
                     Return
                 End If
 
-                Dim found As Boolean = True
+                Dim notFound As Boolean = True
 
                 ' initialize facility list and clear the facility dropdowns..
                 facilityList = New Dictionary(Of String, Facility)
@@ -864,23 +863,22 @@ Partial Public Class SignSubmit
 
                 If incomingFacilityCode IsNot Nothing And facilityList IsNot Nothing And facilityList.Count > 0 Then
                     For Each kvp As KeyValuePair(Of String, Facility) In facilityList
-                        Dim key As String = kvp.Key
-                        Dim facilityObj As Facility = facilityList(key)
+                        Dim facilityObj As Facility = kvp.Value
                         If facilityObj.Id <= 0 Then
                             Continue For
                         End If
                         If incomingFacilityCode.ToLower = facilityObj.Code.ToLower Then
-                            found = False
+                            notFound = False
                             Exit For
                         End If
                     Next
 
-                    If found Then
+                    If notFound Then
                         Message.Show(String.Format("Warning: The facility in your EDD - {0} - does not match any of the facilities for the site chosen.", Me.incomingFacilityCode))
                     End If
                 End If
 
-                If incomingFacilityCode IsNot Nothing And Not found Then
+                If incomingFacilityCode IsNot Nothing And Not notFound Then
                     cmbFacilityCode.Text = Me.incomingFacilityCode
                 End If
 
