@@ -78,7 +78,7 @@ Partial Public Class OBBELIAHandler
         Dim colName As String = e.Column.ColumnName.ToLower()
         Select Case colName
             Case "start_date", "end_date"
-                'ErrD31: Check
+                'ERR31: Check
                 Call ERR31_CheckColumn(e)
         End Select
     End Sub
@@ -124,7 +124,7 @@ Partial Public Class OBBELIAHandler
         Dim colName As String = e.Column.ColumnName.ToLower()
         Select Case colName
             Case "drill_start_date", "drill_end_date"
-                'ErrD31: Check
+                'ERR31: Check
                 Call ERR31_CheckColumn(e)
         End Select
     End Sub
@@ -133,7 +133,7 @@ Partial Public Class OBBELIAHandler
         Dim colName As String = e.Column.ColumnName.ToLower()
         Select Case colName
             Case "start_measure_date", "end_measure_date"
-                'ErrD31: Check
+                'ERR31: Check
                 Call ERR31_CheckColumn(e)
 
         End Select
@@ -162,7 +162,7 @@ Partial Public Class OBBELIAHandler
         Dim colName As String = e.Column.ColumnName.ToLower()
         Select Case colName
             Case "measurement_date"
-                'ErrD31: Check
+                'ERR31: Check
                 Call ERR31_CheckColumn(e)
 
             Case "param_value", "param_unit"
@@ -179,7 +179,7 @@ Partial Public Class OBBELIAHandler
                 'ERR_56
                 Call ERR_InvalidExternalUrl(e)
             Case "file_date"
-                'ErrD31: Check
+                'ERR31: Check
                 Call ERR31_CheckColumn(e)
 
         End Select

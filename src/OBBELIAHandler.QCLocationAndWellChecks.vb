@@ -242,7 +242,7 @@ Partial Public Class OBBELIAHandler
     End Sub
 
     ''' <summary>
-    ''' TestResults rows run only ERR14 at row level. The per-column checks above handle the rest.
+    ''' TestResultsVal rows run only ERR14 at row level. The per-column checks above handle the rest.
     ''' </summary>
     Private Sub TestResultsVal_RowChanged(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)
         ERR14(e)

@@ -13,7 +13,7 @@ Partial Public Class OBBELIAHandler
 
 
     ''' <summary>
-    ''' Editing one of the listed lab-result columns re-validates the cells in the same row that
+    ''' Editing one of the listed field-result columns re-validates the cells in the same row that
     ''' depend on it. Any other column triggers nothing.
     ''' </summary>
     Private Sub FieldResults_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
