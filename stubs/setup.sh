@@ -15,7 +15,13 @@ PGPASSWORD=obbelia psql -q -h localhost -U obbelia -d obbelia -f "$here/database
 port=${OBBELIA_SITE_PORT:-8443}
 certs="$HOME/.config/.mono/httplistener"
 mkdir -p "$certs"
-if [ ! -f "$certs/$port.cer" ]; then
+# Mono may refuse a key with a private part shorter than its full width (its top byte zero), which openssl
+# makes now and then: the private exponent as wide as the modulus, the other five half as wide.
+full_width() {
+  openssl rsa -inform PVK -in "$certs/$port.pvk" -traditional -outform DER 2>/dev/null | openssl asn1parse -inform DER |
+    awk -F: '/INTEGER/ { w[++n] = length($NF) } END { if (n != 9 || w[4] != w[2]) exit 1; for (i = 5; i <= 9; i++) if (w[i] * 2 != w[2]) exit 1 }'
+}
+while [ ! -f "$certs/$port.cer" ] || ! full_width; do
   tmp=$(mktemp -d)
   openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=localhost -addext subjectAltName=DNS:localhost \
     -keyout "$tmp/key.pem" -out "$tmp/cert.pem" 2>/dev/null
@@ -23,5 +29,10 @@ if [ ! -f "$certs/$port.cer" ]; then
   openssl rsa -in "$tmp/key.pem" -outform PVK -pvk-none -out "$certs/$port.pvk" 2>/dev/null
   cp "$tmp/cert.pem" "$certs/$port.pem"
   rm -rf "$tmp"
-fi
+done
+# After a different localhost certificate, cert-sync removes from Mono's store the one it has just added
+# (the store names both by subject): a second sync puts it back.
+fingerprint() { openssl x509 -in "$1" -noout -fingerprint 2>/dev/null; }
+store="$HOME/.config/.mono/new-certs/Trust/$(openssl x509 -in "$certs/$port.pem" -noout -subject_hash).0"
 cert-sync --user "$certs/$port.pem" >/dev/null
+[ "$(fingerprint "$store")" = "$(fingerprint "$certs/$port.pem")" ] || cert-sync --user "$certs/$port.pem" >/dev/null
